@@ -1127,7 +1127,7 @@ Public Class rdScheduler
                     For Each ProcessAttribute In eleAttribs.Attributes
                         ' LinkParams attributes are added only where the task has no attribute
                         ' of that name, so column values and the Process attributes win.
-                        If IsNothing(eleTask.Attributes.Item(ProcessAttribute.Name)) Then
+                        If IsNothing(eleTask.Attributes.ItemOf(ProcessAttribute.Name)) Then
                             eleTask.SetAttribute(ProcessAttribute.Name, ProcessAttribute.Value)
                         End If
                     Next
