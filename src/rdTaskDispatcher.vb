@@ -13,7 +13,7 @@ Public Class rdTaskDispatcher
     ''' <summary>
     ''' The default level writes only warnings and errors.
     ''' </summary>
-    Private iLoggingLevel As Integer = EventLogEntryType.Warning
+    Friend iLoggingLevel As Integer = EventLogEntryType.Warning
     Private sDatabaseType As String = ""
     ''' <summary>
     ''' mTaskTimeoutMinutes sets the HTTP timeouts and the hung-task threshold. The threshold is
@@ -49,6 +49,33 @@ Public Class rdTaskDispatcher
     Public Shared htWatcherTaskThreads As New Collection
     Public Shared objSimpleHtLock As New Object
     Public Shared objSimpleDALock As New Object
+
+    ''' <summary>
+    ''' Reads /Setting/WebRequest and makes _ServiceTimer, which calls TimerFired every
+    ''' PollingFrequency seconds once started. A missing setting, or one that is not a positive whole
+    ''' number, keeps its default. A VistaDB Tasks table gets the columns it lacks.
+    ''' </summary>
+    Public Sub New()
+        Dim settingsXmlDoc As XmlDocument = rdSchedulerUtil.GetSettingsXmlDocument()
+        If Not IsNothing(settingsXmlDoc.SelectSingleNode("/Setting/WebRequest/@LoggingLevel")) Then
+            ' rdScheduler's constructor maps LoggingLevel to a level.
+            iLoggingLevel = New rdScheduler().iLoggingLevel
+        End If
+        Dim eleWebRequest As XmlElement = settingsXmlDoc.SelectSingleNode("/Setting/WebRequest")
+        If Not IsNothing(eleWebRequest) Then
+            Dim iValue As Integer
+            If Integer.TryParse(eleWebRequest.GetAttribute("TaskTimeoutMinutes"), iValue) AndAlso iValue > 0 Then mTaskTimeoutMinutes = iValue
+            If Integer.TryParse(eleWebRequest.GetAttribute("ConcurrencyLimit"), iValue) AndAlso iValue > 0 Then mConcurrencyLimit = iValue
+            If Integer.TryParse(eleWebRequest.GetAttribute("StaggerSeconds"), iValue) AndAlso iValue > 0 Then mStaggerSeconds = iValue
+            If Integer.TryParse(eleWebRequest.GetAttribute("PollingFrequency"), iValue) AndAlso iValue > 0 Then mPollingFrequency = iValue
+        End If
+
+        _ServiceTimer = New System.Timers.Timer(mPollingFrequency * 1000)
+        AddHandler _ServiceTimer.Elapsed, AddressOf TimerFired
+
+        sDatabaseType = New rdSchedulerUtil().CheckConnectionElement(Nothing, _oDbProvider)
+        If sDatabaseType = "VistaDb" Then subDatabaseCompatibility()
+    End Sub
 
 
     ''' <summary>
