@@ -9,10 +9,11 @@ Public Class rdSchedulerProgram
 
     Public ReadOnly sFolder As String = Path.Combine(Path.GetTempPath(), "rdScheduler-" & Guid.NewGuid.ToString("N"))
     Public ReadOnly domSettings As New Xml.XmlDocument
-    Private ReadOnly oProcess As Process
+    Private oProcess As Process
 
     ''' <summary>
-    ''' subChangeSettings gets the shipped settings; the API port is set to a free one.
+    ''' subChangeSettings gets the shipped settings; the API port is set to a free one. Start
+    ''' starts the program.
     ''' </summary>
     Public Sub New(Optional ByVal subChangeSettings As Action(Of Xml.XmlDocument) = Nothing)
         Directory.CreateDirectory(sFolder)
@@ -20,28 +21,42 @@ Public Class rdSchedulerProgram
             File.Copy(sFile, Path.Combine(sFolder, Path.GetFileName(sFile)))
         Next
         domSettings.Load(Path.Combine(sFolder, "rdSchedulerSettings.xml"))
-        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oListener.Start()
-        CType(domSettings.SelectSingleNode("/Setting/RemoteApi"), Xml.XmlElement).SetAttribute("Port", CType(oListener.LocalEndpoint, Net.IPEndPoint).Port)
-        oListener.Stop()
+        CType(domSettings.SelectSingleNode("/Setting/RemoteApi"), Xml.XmlElement).SetAttribute("Port", FreePort())
         If Not IsNothing(subChangeSettings) Then subChangeSettings(domSettings)
         domSettings.Save(Path.Combine(sFolder, "rdSchedulerSettings.xml"))
+    End Sub
 
-        oProcess = Process.Start(New ProcessStartInfo("mono", Path.Combine(sFolder, "rdSchedulerApiServer.exe")) With {.UseShellExecute = False})
+    Public Function Start() As rdSchedulerProgram
+        oProcess = StartMono(Path.Combine(sFolder, "rdSchedulerApiServer.exe"), Port)
+        Return Me
+    End Function
+
+    Public Shared Function FreePort() As Integer
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        FreePort = CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+        oListener.Stop()
+    End Function
+
+    ''' <summary>
+    ''' Starts sExe under Mono with the given arguments and waits until iPort takes connections.
+    ''' </summary>
+    Public Shared Function StartMono(ByVal sExe As String, ByVal iPort As Integer, Optional ByVal sArguments As String = "") As Process
+        Dim oStarted As Process = Process.Start(New ProcessStartInfo("mono", sExe & " " & sArguments) With {.UseShellExecute = False})
         Dim dtGiveUp As Date = Now.AddSeconds(30)
         Do
             Try
-                Using oClient As New Net.Sockets.TcpClient("localhost", Port)
+                Using oClient As New Net.Sockets.TcpClient("localhost", iPort)
                 End Using
-                Exit Do
+                Return oStarted
             Catch ex As Net.Sockets.SocketException
-                If Now > dtGiveUp OrElse oProcess.HasExited Then Throw New Exception("The program did not start.", ex)
+                If Now > dtGiveUp OrElse oStarted.HasExited Then Throw New Exception(sExe & " did not start.", ex)
                 Threading.Thread.Sleep(200)
             End Try
         Loop
-    End Sub
+    End Function
 
-    Public ReadOnly Property Port As String
+    Public ReadOnly Property Port As Integer
         Get
             Return domSettings.SelectSingleNode("/Setting/RemoteApi/@Port").Value
         End Get
@@ -57,10 +72,48 @@ Public Class rdSchedulerProgram
         Return oApi
     End Function
 
+    ''' <summary>
+    ''' Runs sSql on the program's database, with the values as @p0, @p1 and so on, and returns the
+    ''' first column of the first row.
+    ''' </summary>
+    Public Function Sql(ByVal sSql As String, ByVal ParamArray aValues() As Object) As Object
+        Dim eleConnection As Xml.XmlElement = domSettings.SelectSingleNode("/Setting/Connection")
+        Using oCon As IDbConnection = New rdDataProvider().GetConnection(eleConnection.GetAttribute("Type"), eleConnection.GetAttribute("ConnectionString"))
+            oCon.Open()
+            Dim oCmd As IDbCommand = oCon.CreateCommand()
+            oCmd.CommandText = sSql
+            For iValue As Integer = 0 To aValues.Length - 1
+                Dim oParam As IDbDataParameter = oCmd.CreateParameter()
+                oParam.ParameterName = "@p" & iValue
+                oParam.Value = aValues(iValue)
+                oCmd.Parameters.Add(oParam)
+            Next
+            Return oCmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not IsNothing(oProcess) Then
+            oProcess.Kill()
+            oProcess.WaitForExit()
+        End If
+        Directory.Delete(sFolder, True)
+    End Sub
+
+End Class
+
+''' <summary>
+''' The stand-in web application from stubs/rdProcessWebApp, started on a free port.
+''' </summary>
+Public Class rdProcessWebAppProgram
+    Implements IDisposable
+
+    Public ReadOnly iPort As Integer = rdSchedulerProgram.FreePort()
+    Private ReadOnly oProcess As Process = rdSchedulerProgram.StartMono(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "rdProcessWebApp.exe"), iPort, iPort)
+
     Public Sub Dispose() Implements IDisposable.Dispose
         oProcess.Kill()
         oProcess.WaitForExit()
-        Directory.Delete(sFolder, True)
     End Sub
 
 End Class

@@ -7,7 +7,7 @@ Public Class rdSchedulerServerTests
 
     <Fact>
     Public Sub ARemoteCallerCreatesSavesAndQueriesATask()
-        Using oProgram As New rdSchedulerProgram
+        Using oProgram As rdSchedulerProgram = New rdSchedulerProgram().Start()
             Dim oApi As rdScheduler = oProgram.Api()
             Dim sAppID As String = "R" & Guid.NewGuid.ToString("N").Substring(0, 12)
             Dim oTask As rdScheduler.ScheduledTask = oApi.CreateTask(sAppID)
@@ -29,7 +29,7 @@ Public Class rdSchedulerServerTests
 
     <Fact>
     Public Sub ARemoteCallerWithAWrongPassKeyIsRefused()
-        Using oProgram As New rdSchedulerProgram
+        Using oProgram As rdSchedulerProgram = New rdSchedulerProgram().Start()
             Assert.Equal("Invalid PassKey.", Assert.Throws(Of Exception)(Sub() oProgram.Api("wrong").QueryTasks()).Message)
         End Using
     End Sub
