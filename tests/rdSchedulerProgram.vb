@@ -7,22 +7,33 @@ Imports System.IO
 Public Class rdSchedulerProgram
     Implements IDisposable
 
+    Public Shared ReadOnly sVistaDbTableScript As String = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tasks.VistaDb.sql"))
+
     Public ReadOnly sFolder As String = Path.Combine(Path.GetTempPath(), "rdScheduler-" & Guid.NewGuid.ToString("N"))
     Public ReadOnly domSettings As New Xml.XmlDocument
     Private oProcess As Process
 
     ''' <summary>
-    ''' subChangeSettings gets the shipped settings; the API port is set to a free one. Start
-    ''' starts the program.
+    ''' The shipped settings with a free API port, a tick every iPollingFrequency seconds where it is
+    ''' given, and, where sVistaDbTableScript is given, Connection Type="VistaDb" on an SQLite file in
+    ''' the folder, with the table that the script makes. Start starts the program.
     ''' </summary>
-    Public Sub New(Optional ByVal subChangeSettings As Action(Of Xml.XmlDocument) = Nothing)
+    Public Sub New(Optional ByVal iPollingFrequency As Integer = 0, Optional ByVal sVistaDbTableScript As String = Nothing)
         Directory.CreateDirectory(sFolder)
         For Each sFile As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
             File.Copy(sFile, Path.Combine(sFolder, Path.GetFileName(sFile)))
         Next
         domSettings.Load(Path.Combine(sFolder, "rdSchedulerSettings.xml"))
         CType(domSettings.SelectSingleNode("/Setting/RemoteApi"), Xml.XmlElement).SetAttribute("Port", FreePort())
-        If Not IsNothing(subChangeSettings) Then subChangeSettings(domSettings)
+        If iPollingFrequency > 0 Then
+            CType(domSettings.SelectSingleNode("/Setting/WebRequest"), Xml.XmlElement).SetAttribute("PollingFrequency", iPollingFrequency)
+        End If
+        If Not IsNothing(sVistaDbTableScript) Then
+            Dim eleConnection As Xml.XmlElement = domSettings.SelectSingleNode("/Setting/Connection")
+            eleConnection.SetAttribute("Type", "VistaDb")
+            eleConnection.SetAttribute("ConnectionString", "Data Source=" & Path.Combine(sFolder, "Tasks.db"))
+            Sql(sVistaDbTableScript)
+        End If
         domSettings.Save(Path.Combine(sFolder, "rdSchedulerSettings.xml"))
     End Sub
 

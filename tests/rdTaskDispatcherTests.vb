@@ -9,13 +9,6 @@ Public Class rdTaskDispatcherTests
     Private Const sEveryMinute As String = "<Schedule Type=""Minutes"" StartDate=""2020-01-01"" FirstRunTime=""00:00"" RunEveryXMinutes=""1""/>"
     Private Const sLater As String = "<Schedule Type=""Daily"" StartDate=""2030-01-01"" FirstRunTime=""06:00"" RunEveryXDays=""1""/>"
 
-    ''' <summary>
-    ''' A tick every second.
-    ''' </summary>
-    Friend Shared Sub FastTicks(ByVal domSettings As Xml.XmlDocument)
-        CType(domSettings.SelectSingleNode("/Setting/WebRequest"), Xml.XmlElement).SetAttribute("PollingFrequency", "1")
-    End Sub
-
     Friend Shared Function SaveTask(ByVal oApi As rdScheduler, ByVal sScheduleXml As String, ByVal iPort As Integer) As rdScheduler.ScheduledTask
         Dim oTask As rdScheduler.ScheduledTask = oApi.CreateTask("Dispatch")
         oTask.ApplicationID = "Dispatch"
@@ -49,9 +42,11 @@ Public Class rdTaskDispatcherTests
         Return QueryTask(oApi, sTaskID)
     End Function
 
-    <Fact>
-    Public Sub ADueTaskCallsItsWebApplicationAndRecordsTheResult()
-        Using oWebApp As New rdProcessWebAppProgram, oProgram As rdSchedulerProgram = New rdSchedulerProgram(AddressOf FastTicks).Start()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ADueTaskCallsItsWebApplicationAndRecordsTheResult(ByVal bOnVistaDb As Boolean)
+        Using oWebApp As New rdProcessWebAppProgram, oProgram As rdSchedulerProgram = New rdSchedulerProgram(1, If(bOnVistaDb, rdSchedulerProgram.sVistaDbTableScript, Nothing)).Start()
             Dim oApi As rdScheduler = oProgram.Api()
             Dim oTask As rdScheduler.ScheduledTask = SaveTask(oApi, sEveryMinute, oWebApp.iPort)
             Try
@@ -120,7 +115,7 @@ Public Class rdTaskDispatcherTests
 
     <Fact>
     Public Sub HungAndMissedTasksAreRecoveredOnTheFirstTick()
-        Using oProgram As New rdSchedulerProgram(AddressOf FastTicks)
+        Using oProgram As New rdSchedulerProgram(1)
             Const sInsert As String = "INSERT INTO Tasks (ApplicationID, TaskName, ScheduleXml, ProcessXml, IsDisabled, TimeNextRun, IsRunning, TimeRunning, WasSuccessfulLastRun) " &
                 "VALUES ('Dispatch', 'Recover', @p0, '<Process URL=""http://localhost:1/app""/>', @p1, @p2, @p3, @p4, '1'); SELECT LAST_INSERT_ID()"
             Dim sHungID As String = oProgram.Sql(sInsert, sLater, "0", New Date(2035, 1, 1), "1", Now.AddMinutes(-30))
