@@ -89,8 +89,8 @@ Public Class rdSchedulerCalcRunTime
         ' A missing or unparsable StartDate leaves Now; a failed EndDate parse leaves MinValue,
         ' which means no end below.
         Try
-            dtStartDate = xSchedule.GetAttribute("StartDate")
             DateTime.TryParse(xSchedule.GetAttribute("EndDate"), dtEndDate)
+            dtStartDate = xSchedule.GetAttribute("StartDate")
         Catch
         End Try
 
@@ -192,14 +192,16 @@ Public Class rdSchedulerCalcRunTime
                     Else
                         sMonthsOfYear &= "month"
                     End If
+                ElseIf Integer.TryParse(xSchedule.GetAttribute("RunEveryXMonths"), iValue) Then
+                    sMonthsOfYear = IIf(iValue < 2, "month", iValue.ToString & " months")
                 End If
                 sSchedulePhrase &= sMonthsOfYear
         End Select
 
         If sType <> "Once" Then
-            ' CDate re-reads the formatted date, so the time is dropped; a start date of today
-            ' counts as past and adds no "starting" clause.
-            If CDate(sFirstRunDate) > Now() Then
+            ' Only the date is compared, so a start date of today counts as past and adds no
+            ' "starting" clause.
+            If dtStartDate.Date > Now() Then
                 sSchedulePhrase &= ", starting " & sFirstRunDate
             End If
 
@@ -532,7 +534,7 @@ Public Class rdSchedulerCalcRunTime
                         ElseIf xSchedule.HasAttribute("DayOfWeek") Then
                             iDayOfWeek = xSchedule.GetAttribute("DayOfWeek")
                         End If
-                        If iDayOfWeek = 0 Then iDayOfWeek = Today.DayOfWeek
+                        If iDayOfWeek = 0 Then iDayOfWeek = 2 ^ Today.DayOfWeek
 
 
                         If dtFirstRunDate > Now() Then
@@ -666,7 +668,7 @@ Public Class rdSchedulerCalcRunTime
 
                         If xSchedule.HasAttribute("RunEveryXMonths") Then
                             iMonth = xSchedule.GetAttribute("RunEveryXMonths")
-                            dtNextRunTime = New DateTime(YY, MM, DD, HH, NN, 0)
+                            dtNextRunTime = New DateTime(YY, MM, Math.Min(DD, Date.DaysInMonth(YY, MM)), HH, NN, 0)
                             If dtNextRunTime <= Now() Then
 
                                 ' DateDiff by month counts month changes only. Example: every 3
@@ -677,10 +679,14 @@ Public Class rdSchedulerCalcRunTime
                                 iMonthsDiff = Math.Floor(iMonthsDiff / iMonth)
                                 ' AddMonths keeps the day where the month has it and otherwise
                                 ' clamps to the month's last day, so day 31 becomes 30 in April.
+                                ' A day clamped in a shorter month is set back to DD, as far as
+                                ' the new month has it.
                                 dtNextRunTime = dtNextRunTime.AddMonths(iMonthsDiff * iMonth)
+                                dtNextRunTime = dtNextRunTime.AddDays(Math.Min(DD, Date.DaysInMonth(dtNextRunTime.Year, dtNextRunTime.Month)) - dtNextRunTime.Day)
 
                                 If dtNextRunTime <= Now() Then
                                     Dim dtNxt As DateTime = dtNextRunTime.AddMonths(iMonth)
+                                    dtNxt = dtNxt.AddDays(Math.Min(DD, Date.DaysInMonth(dtNxt.Year, dtNxt.Month)) - dtNxt.Day)
 
                                     If iHour > 0 And iMinute > 0 Then
 
@@ -721,9 +727,9 @@ Public Class rdSchedulerCalcRunTime
                                 If MM > 12 Then MM = 1 : YY += 1
                             Loop
 
-                            ' New DateTime throws when DD is past the last day of month MM, for
-                            ' example 31 with April.
-                            dtNextRunTime = New DateTime(YY, MM, DD, HH, NN, 0)
+                            ' A DD past the last day of month MM gives that last day, for example
+                            ' 30 for 31 with April.
+                            dtNextRunTime = New DateTime(YY, MM, Math.Min(DD, Date.DaysInMonth(YY, MM)), HH, NN, 0)
 
                             ' The window below opens at this month's slot; dtNext is the following
                             ' allowed month, used once the window has closed.
@@ -739,7 +745,7 @@ Public Class rdSchedulerCalcRunTime
                                     If MM > 12 Then MM = 1 : YY += 1
                                 Loop
 
-                                Dim dtNext As DateTime = New DateTime(YY, MM, DD, HH, NN, 0)
+                                Dim dtNext As DateTime = New DateTime(YY, MM, Math.Min(DD, Date.DaysInMonth(YY, MM)), HH, NN, 0)
                                 If iHour > 0 And iMinute > 0 Then
                                     Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iMinute)
                                     If dtEndOn > Now() Then
@@ -771,7 +777,7 @@ Public Class rdSchedulerCalcRunTime
                                 iDayoftheWeek = xSchedule.GetAttribute("MonthlyDayOfWeek")
                             End If
 
-                            If iDayoftheWeek = 0 Then iDayoftheWeek = Today.DayOfWeek
+                            If Not xSchedule.HasAttribute("MonthlyDayOfWeek") Then iDayoftheWeek = Today.DayOfWeek
 
                             If xSchedule.HasAttribute("MonthlyNthOccurrence") Then
                                 ' MonthlyNthOccurrence is stored zero-based (0 first to 4 last);

@@ -50,6 +50,10 @@ Public Class rdSchedulerCalcRunTimeTests
         sXml = "<Schedule Type=""Daily"" StartDate=""2030-01-01"" FirstRunTime=""06:00"" RunEveryXDays=""1"" RunEveryXMinutes=""30"" RunForXMinutes=""120""/>"
         Assert.Equal(New Date(2030, 1, 1, 6, 0, 0), rdSchedulerCalcRunTime.sCalculatetimeNextRun(sXml, Nothing))
         Assert.Equal("At 6:00 AM every day, starting 01/01/2030 repeat every 30 minutes for 120 minutes", rdSchedulerCalcRunTime.GetSchedulePhrase(sXml))
+
+        ' A culture that puts the day first still sees the start date as a date.
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+        Assert.Equal("At 6:00 AM every day, starting 01/25/2030", rdSchedulerCalcRunTime.GetSchedulePhrase("<Schedule Type=""Daily"" StartDate=""2030-01-25"" FirstRunTime=""06:00""/>"))
     End Sub
 
     <Fact>
@@ -65,6 +69,10 @@ Public Class rdSchedulerCalcRunTimeTests
         sXml = "<Schedule Type=""Weekly"" StartDate=""2030-01-03"" FirstRunTime=""06:00"" DaysOfWeek=""4"" RunEveryXWeeks=""2""/>"
         Assert.Equal(New Date(2030, 1, 15, 6, 0, 0), rdSchedulerCalcRunTime.sCalculatetimeNextRun(sXml, Nothing))
         Assert.Equal("At 6:00 AM every Tue of every 2 weeks, starting 01/03/2030", rdSchedulerCalcRunTime.GetSchedulePhrase(sXml))
+
+        ' Without DaysOfWeek the task runs on today's weekday.
+        sXml = "<Schedule Type=""Weekly"" StartDate=""2020-01-01"" FirstRunTime=""06:00""/>"
+        Assert.Equal(Today.DayOfWeek, NextRun(sXml, TimeSpan.FromDays(7)).DayOfWeek)
     End Sub
 
     <Fact>
@@ -79,6 +87,14 @@ Public Class rdSchedulerCalcRunTimeTests
         dtNext = NextRun(sXml, TimeSpan.FromDays(92))
         Assert.Equal(10, dtNext.Day)
         Assert.Equal(0, (dtNext.Month - 1) Mod 3)
+
+        ' Day 31 falls on the last day of a shorter month, chosen by Months or reached by
+        ' RunEveryXMonths from a shorter first month.
+        sXml = "<Schedule Type=""Monthly"" StartDate=""2020-01-01"" FirstRunTime=""06:00"" DayOfMonth=""31"" Months=""8""/>"
+        Assert.Equal(New Date(NextRun(sXml, TimeSpan.FromDays(366)).Year, 4, 30, 6, 0, 0), rdSchedulerCalcRunTime.sCalculatetimeNextRun(sXml, Nothing))
+        sXml = "<Schedule Type=""Monthly"" StartDate=""2020-02-01"" FirstRunTime=""06:00"" DayOfMonth=""31"" RunEveryXMonths=""1""/>"
+        dtNext = NextRun(sXml, TimeSpan.FromDays(31))
+        Assert.Equal(Date.DaysInMonth(dtNext.Year, dtNext.Month), dtNext.Day)
     End Sub
 
     <Fact>
@@ -92,6 +108,12 @@ Public Class rdSchedulerCalcRunTimeTests
         sXml = "<Schedule Type=""MonthlyDayOfWeek"" StartDate=""2030-01-01"" FirstRunTime=""06:00"" Months=""4"" MonthlyDayOfWeek=""5"" MonthlyNthOccurrence=""1""/>"
         Assert.Equal(New Date(2030, 3, 8, 6, 0, 0), rdSchedulerCalcRunTime.sCalculatetimeNextRun(sXml, Nothing))
         Assert.Equal("At 6:00 AM on the second Friday of every Mar, starting 01/01/2030", rdSchedulerCalcRunTime.GetSchedulePhrase(sXml))
+
+        ' MonthlyDayOfWeek 0 is Sunday.
+        sXml = "<Schedule Type=""MonthlyDayOfWeek"" StartDate=""2020-01-01"" FirstRunTime=""06:00"" Months=""4095"" MonthlyDayOfWeek=""0"" MonthlyNthOccurrence=""0""/>"
+        dtNext = NextRun(sXml, TimeSpan.FromDays(36))
+        Assert.Equal(DayOfWeek.Sunday, dtNext.DayOfWeek)
+        Assert.InRange(dtNext.Day, 1, 7)
     End Sub
 
     <Fact>
