@@ -512,6 +512,8 @@ Public Class rdScheduler
 
         Catch ex As Exception
             rdTaskDispatcher.subWriteEvent("CreateTask " & ex.Message & " " & ex.StackTrace, EventLogEntryType.Error, Me.iLoggingLevel)
+            ' Closing the connection also rolls back an insert that was not committed.
+            If Not IsNothing(setconn) Then setconn.Close()
             Throw
         End Try
 

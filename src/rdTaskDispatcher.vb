@@ -25,7 +25,11 @@ Public Class rdTaskDispatcher
     Private mPollingFrequency As Integer = 60
 
     Private _oDbProvider As New rdDataProvider
-    Private _cmd As IDbCommand = Nothing
+    ''' <summary>
+    ''' One per thread, so that the timer, the task threads and their watchers never share a
+    ''' command.
+    ''' </summary>
+    <ThreadStatic()> Private Shared _cmd As IDbCommand = Nothing
     ''' <summary>
     ''' Starts as Date.MinValue, so the first tick always resets next run times.
     ''' </summary>
@@ -281,6 +285,7 @@ Public Class rdTaskDispatcher
                     Exit For
                 Catch ex As Exception
                     subWriteEvent("Unable to retrieve data to reset the TimeNextRun " & ex.ToString & " retry is " & iRetrys, EventLogEntryType.Warning, iLoggingLevel)
+                    If Not IsNothing(oVistaCon) Then oVistaCon.Close()
                     System.Threading.Thread.Sleep(2000)
                 End Try
             Next
@@ -921,10 +926,11 @@ Public Class rdTaskDispatcher
 
             ' Version10 hosts get a key without a passkey. The other hosts get one of two key
             ' forms chosen by bVllTimeZone, which is shared by all tasks of this dispatcher.
+            Dim bSentTimeZone As Boolean = bVllTimeZone
             If bIsVersion10product Then
                 sUrlTask &= "&rdSchedulerKey=" & rdBD.sGetSchedulerKeyV10(1)
             Else
-                If bVllTimeZone Then
+                If bSentTimeZone Then
                     sKeyTimeZoneFragment = "&rdSchedulerKey=" & _
                     rdBD.sGetSchedulerKey(1, sPasskey)
                     ' The fragment is kept as sent so the retry below can swap just this part of
@@ -1007,9 +1013,10 @@ Public Class rdTaskDispatcher
 
                 If Not bIsVersion10product AndAlso Not String.IsNullOrEmpty(sResponse) AndAlso sResponse.StartsWith("System.Exception: The rdSchedulerKey is invalid.") Then
 
-                    'An error in time synchronization may cause this error.
+                    'An error in time synchronization may cause this error. The other form of the
+                    ' key than this task sent is used from now on.
 
-                    If bVllTimeZone Then
+                    If bSentTimeZone Then
                         bVllTimeZone = False
                     Else
                         bVllTimeZone = True
@@ -1212,7 +1219,7 @@ Public Class rdTaskDispatcher
                     ' '0'.
                     cmd.Parameters.AddWithValue("WasSuccessful", bWasSuccessful)
                     cmd.Parameters.AddWithValue("TimeLastRun", dtTaskStart)
-                    cmd.Parameters.AddWithValue("TimeNextRun", sNext)
+                    cmd.Parameters.AddWithValue("TimeNextRun", IIf(String.IsNullOrEmpty(sNext) OrElse sNext = "0001-01-01 00:00:00", Nothing, sNext))
                     cmd.Parameters.AddWithValue("LogFilename", sLogFileName)
                     cmd.Parameters.AddWithValue("TimeRunning", Nothing)
                     cmd.Parameters.AddWithValue("IsRunning", "0")
