@@ -1013,8 +1013,8 @@ Public Class rdTaskDispatcher
 
                 If Not bIsVersion10product AndAlso Not String.IsNullOrEmpty(sResponse) AndAlso sResponse.StartsWith("System.Exception: The rdSchedulerKey is invalid.") Then
 
-                    'An error in time synchronization may cause this error. The other form of the
-                    ' key than this task sent is used from now on.
+                    'An error in time synchronization may cause this error. From now on, tasks use
+                    ' the key form that this task did not send.
 
                     If bSentTimeZone Then
                         bVllTimeZone = False
