@@ -106,8 +106,7 @@ Public Class rdSchedulerCalcRunTime
         ' The "/" in these formats is the current culture's date separator.
         Dim sFirstRunDate As String = dtStartDate.ToString("MM/dd/yyyy")
         Dim sEndDate As String = dtEndDate.ToString("MM/dd/yyyy")
-        Dim sScheduleDef As String = sType
-        Select Case sScheduleDef
+        Select Case sType
             Case "Once"
                 sSchedulePhrase &= " on " & sFirstRunDate
             Case "Minutes"
@@ -262,7 +261,7 @@ Public Class rdSchedulerCalcRunTime
     ''' Converts "HH:mm" to 12-hour text: "00:05" gives "12:05 AM", "12:00" gives "12:00 PM",
     ''' "13:30" gives "1:30 PM". Fewer than 4 characters give "".
     ''' </summary>
-    Private Shared Function sGetTimeStringAMPM(ByVal sTwentyFourHoursTimeString As String) As Object
+    Private Shared Function sGetTimeStringAMPM(ByVal sTwentyFourHoursTimeString As String) As String
         If sTwentyFourHoursTimeString.Length < 4 Then Return ""
         Dim iHour As Integer = CInt(sTwentyFourHoursTimeString.Substring(0, 2))
         Dim iMinute As Integer = CInt(sTwentyFourHoursTimeString.Substring(3, 2))
@@ -349,10 +348,10 @@ Public Class rdSchedulerCalcRunTime
 
         If xSchedule.HasAttribute("EndDate") Then
             bEndDate = True
-            Dim dtStartDate As DateTime = xSchedule.GetAttribute("EndDate")
-            iStopYear = dtStartDate.Year
-            iStopMonth = dtStartDate.Month
-            iStopDay = dtStartDate.Day
+            Dim dtEndDate As DateTime = xSchedule.GetAttribute("EndDate")
+            iStopYear = dtEndDate.Year
+            iStopMonth = dtEndDate.Month
+            iStopDay = dtEndDate.Day
         End If
 
         If xSchedule.HasAttribute("LastRunTime") Then
@@ -378,8 +377,8 @@ Public Class rdSchedulerCalcRunTime
 
                 Select Case sType
                     Case "Daily", "Weekly", "Monthly"
-                        iStopHour = "23"
-                        iStopMinute = "59"
+                        iStopHour = 23
+                        iStopMinute = 59
                 End Select
             End If
         End If
@@ -403,26 +402,26 @@ Public Class rdSchedulerCalcRunTime
             Dim iMonth As Integer = 0
             Dim iWeek As Integer = 0
             Dim iDay As Integer = 0
-            Dim iHour As Integer = 0
-            Dim iMinute As Integer = 0
+            Dim iRunEvery As Integer = 0
+            Dim iRunFor As Integer = 0
 
             ' Any branch that finds no time leaves this value, so the caller gets dtLastRun back.
             dtNextRunTime = dtLastRun
-            ' iHour holds the repeat interval and iMinute the repeat window length, both in
-            ' minutes; hours are multiplied by 60. Example: RunEveryXHours 2 gives iHour 120.
+            ' iRunEvery holds the repeat interval and iRunFor the repeat window length, both in
+            ' minutes; hours are multiplied by 60. Example: RunEveryXHours 2 gives iRunEvery 120.
             If xSchedule.HasAttribute("RunEveryXMinutes") Then
-                iHour = xSchedule.GetAttribute("RunEveryXMinutes")
+                iRunEvery = xSchedule.GetAttribute("RunEveryXMinutes")
 
             ElseIf xSchedule.HasAttribute("RunEveryXHours") Then
-                iHour = 60 * CInt(xSchedule.GetAttribute("RunEveryXHours"))
+                iRunEvery = 60 * CInt(xSchedule.GetAttribute("RunEveryXHours"))
 
             End If
 
             If xSchedule.HasAttribute("RunForXMinutes") Then
-                iMinute = xSchedule.GetAttribute("RunForXMinutes")
+                iRunFor = xSchedule.GetAttribute("RunForXMinutes")
 
             ElseIf xSchedule.HasAttribute("RunForXHours") Then
-                iMinute = 60 * CInt(xSchedule.GetAttribute("RunForXHours"))
+                iRunFor = 60 * CInt(xSchedule.GetAttribute("RunForXHours"))
 
             End If
 
@@ -438,7 +437,7 @@ Public Class rdSchedulerCalcRunTime
 
                         ' An interval of 0 becomes 1 minute, which also keeps the division below
                         ' away from zero.
-                        If iHour = 0 Then iHour = 1
+                        If iRunEvery = 0 Then iRunEvery = 1
                         If dtFirstRunDate > Now() Then
                             If bEndDate Then
                                 ' A first run at or after the stop yields no new time.
@@ -452,12 +451,12 @@ Public Class rdSchedulerCalcRunTime
                             ' This lands on the last slot at or before now. Example: first run
                             ' 08:00, every 15 minutes, now 09:37: floor(97 / 15) = 6 periods,
                             ' 08:00 + 90 minutes = 09:30, then the loop steps to 09:45.
-                            Dim dHourPeriods As Integer = DateDiff(DateInterval.Minute, dtFirstRunDate, Now())
-                            dHourPeriods = Math.Floor(dHourPeriods / iHour)
-                            dtNextRunTime = dtFirstRunDate.AddMinutes(dHourPeriods * iHour)
+                            Dim iHourPeriods As Integer = DateDiff(DateInterval.Minute, dtFirstRunDate, Now())
+                            iHourPeriods = Math.Floor(iHourPeriods / iRunEvery)
+                            dtNextRunTime = dtFirstRunDate.AddMinutes(iHourPeriods * iRunEvery)
                             If dtNextRunTime <= Now() Then
                                 Do While dtNextRunTime < Now
-                                    dtNextRunTime = dtNextRunTime.AddMinutes(iHour)
+                                    dtNextRunTime = dtNextRunTime.AddMinutes(iRunEvery)
                                 Loop
                             End If
                         End If
@@ -485,20 +484,20 @@ Public Class rdSchedulerCalcRunTime
                             ' Example: first run three days ago at 06:00, every 2 days: floor(3 /
                             ' 2) = 1 gives yesterday 06:00, which is past, so a run without a
                             ' window moves to tomorrow 06:00.
-                            Dim dDayPeriods As Integer = DateDiff(DateInterval.Day, dtFirstRunDate, Now())
-                            dDayPeriods = Math.Floor(dDayPeriods / iDay)
-                            dtNextRunTime = dtFirstRunDate.AddDays(dDayPeriods * iDay)
+                            Dim iDayPeriods As Integer = DateDiff(DateInterval.Day, dtFirstRunDate, Now())
+                            iDayPeriods = Math.Floor(iDayPeriods / iDay)
+                            dtNextRunTime = dtFirstRunDate.AddDays(iDayPeriods * iDay)
                             If dtNextRunTime <= Now() Then
                                 ' With a repeat window the day's runs fall in [start, start +
-                                ' iMinute), every iHour minutes. Example: start 06:00, every 30
+                                ' iRunFor), every iRunEvery minutes. Example: start 06:00, every 30
                                 ' for 120, now 07:10 steps to 07:30; at 08:10 the window has
                                 ' closed and the next scheduled day is used.
-                                If iHour > 0 And iMinute > 0 Then
-                                    Dim dEndMinute As DateTime = dtNextRunTime.AddMinutes(iMinute)
+                                If iRunEvery > 0 And iRunFor > 0 Then
+                                    Dim dEndMinute As DateTime = dtNextRunTime.AddMinutes(iRunFor)
                                     If dEndMinute > Now() Then
                                         Dim dStartMinute As DateTime = dtNextRunTime
                                         Do While dtNextRunTime < Now
-                                            dtNextRunTime = dtNextRunTime.AddMinutes(iHour)
+                                            dtNextRunTime = dtNextRunTime.AddMinutes(iRunEvery)
                                         Loop
 
                                         If dtNextRunTime >= dEndMinute Then
@@ -575,7 +574,7 @@ Public Class rdSchedulerCalcRunTime
                             iWeeksDiff = Math.Floor(iWeeksDiff \ (iWeek * 7))
                             If iWeeksDiff >= iWeek Then dtFirstRunDateWeek = dtFirstRunDateWeek.AddDays(iWeeksDiff * iWeek * 7)
 
-                            If iHour > 0 And iMinute > 0 Then
+                            If iRunEvery > 0 And iRunFor > 0 Then
 
                                 ' determine if im within the period
 
@@ -589,7 +588,7 @@ Public Class rdSchedulerCalcRunTime
                                 Loop
 
                                 ' Each pass finds dtNxt, the next allowed day with skipped weeks
-                                ' honoured, then either steps through the current window by iHour
+                                ' honoured, then either steps through the current window by iRunEvery
                                 ' or jumps to dtNxt, until the slot is after now.
                                 Do While dtNextRunTime <= Now
                                     ' this datetime is before now 
@@ -604,11 +603,11 @@ Public Class rdSchedulerCalcRunTime
                                         End If
                                     Loop
 
-                                    Dim dtStopOn As DateTime = dtNextRunTime.AddMinutes(iMinute)
+                                    Dim dtStopOn As DateTime = dtNextRunTime.AddMinutes(iRunFor)
                                     If dtStopOn > Now() Then
                                         ' find next time within the timespan
                                         Do While dtNextRunTime < Now
-                                            dtNextRunTime = dtNextRunTime.AddMinutes(iHour)
+                                            dtNextRunTime = dtNextRunTime.AddMinutes(iRunEvery)
                                         Loop
 
                                         If dtNextRunTime >= dtStopOn Then dtNextRunTime = dtNxt
@@ -688,12 +687,12 @@ Public Class rdSchedulerCalcRunTime
                                     Dim dtNxt As DateTime = dtNextRunTime.AddMonths(iMonth)
                                     dtNxt = dtNxt.AddDays(Math.Min(DD, Date.DaysInMonth(dtNxt.Year, dtNxt.Month)) - dtNxt.Day)
 
-                                    If iHour > 0 And iMinute > 0 Then
+                                    If iRunEvery > 0 And iRunFor > 0 Then
 
-                                        Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iMinute)
+                                        Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iRunFor)
                                         If dtEndOn > Now() Then
                                             Do While dtNextRunTime < Now
-                                                dtNextRunTime = dtNextRunTime.AddMinutes(iHour)
+                                                dtNextRunTime = dtNextRunTime.AddMinutes(iRunEvery)
                                             Loop
 
                                             If dtNextRunTime >= dtEndOn Then dtNextRunTime = dtNxt
@@ -746,11 +745,11 @@ Public Class rdSchedulerCalcRunTime
                                 Loop
 
                                 Dim dtNext As DateTime = New DateTime(YY, MM, Math.Min(DD, Date.DaysInMonth(YY, MM)), HH, NN, 0)
-                                If iHour > 0 And iMinute > 0 Then
-                                    Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iMinute)
+                                If iRunEvery > 0 And iRunFor > 0 Then
+                                    Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iRunFor)
                                     If dtEndOn > Now() Then
                                         Do While dtNextRunTime < Now
-                                            dtNextRunTime = dtNextRunTime.AddMinutes(iHour)
+                                            dtNextRunTime = dtNextRunTime.AddMinutes(iRunEvery)
                                         Loop
                                         If dtNextRunTime >= dtEndOn Then dtNextRunTime = dtNext
 
@@ -863,11 +862,11 @@ Public Class rdSchedulerCalcRunTime
                                         dtNext = dtNext.AddDays(7 * (iNthOccurrence - 1))
                                     End If
                                 End If
-                                If iHour > 0 And iMinute > 0 Then
-                                    Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iMinute)
+                                If iRunEvery > 0 And iRunFor > 0 Then
+                                    Dim dtEndOn As DateTime = dtNextRunTime.AddMinutes(iRunFor)
                                     If dtEndOn > Now() Then
                                         Do While dtNextRunTime < Now
-                                            dtNextRunTime = dtNextRunTime.AddMinutes(iHour)
+                                            dtNextRunTime = dtNextRunTime.AddMinutes(iRunEvery)
                                         Loop
                                         If dtNextRunTime >= dtEndOn Then dtNextRunTime = dtNext
 
