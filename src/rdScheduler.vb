@@ -50,12 +50,12 @@ Public Class rdScheduler
         End If
         settingsXmlAttrib = CType(settingsXmlDoc.SelectSingleNode("/Setting/WebRequest/@MaxFieldLength"), System.Xml.XmlAttribute)
         If Not IsNothing(settingsXmlAttrib) Then
-            Dim oAttrib As Integer = 0
-            Integer.TryParse(settingsXmlAttrib.Value, oAttrib)
+            Dim iMaxFieldLength As Integer = 0
+            Integer.TryParse(settingsXmlAttrib.Value, iMaxFieldLength)
             ' Non-numeric, zero or negative values keep the current limit. _maxFieldLength is
             ' Shared, so the last instance built sets it for all.
-            If oAttrib > 0 Then
-                _maxFieldLength = oAttrib
+            If iMaxFieldLength > 0 Then
+                _maxFieldLength = iMaxFieldLength
             End If
         End If
 
@@ -332,10 +332,9 @@ Public Class rdScheduler
                     _setConn.Open()
                     Me._cmd.CommandType = CommandType.Text
                     Me._cmd.CommandText = sSql
-                    Dim iDeleted As Integer
-                    iDeleted = Me._cmd.ExecuteNonQuery
+                    Dim iUpdated As Integer
+                    iUpdated = Me._cmd.ExecuteNonQuery
 
-                    Me._cmd.CommandText = sSql
                     _setConn.Close()
                     _setConn.Dispose()
 
@@ -354,7 +353,7 @@ Public Class rdScheduler
                     sSql = "UPDATE Tasks SET " & sIsRunningValue & "ApplicationID = @ApplicationID, TaskName = @TaskName, CustomColumn1 = @CustomColumn1, CustomColumn2 = @CustomColumn2, RunAs = @RunAs, IsDisabled = @IsDisabled, ScheduleXml = @ScheduleXml, ProcessXml = @ProcessXml, TimeModified = @TimeModified, TimeNextRun = @TimeNextRun WHERE TaskID = @TaskID "
                     setCommand.CommandText = sSql
                     If IsDisabled Then
-                        setCommand.Parameters.AddWithValue("IsRunning", CObj(""))
+                        setCommand.Parameters.AddWithValue("IsRunning", "")
                     End If
                     setCommand.Parameters.AddWithValue("TaskID", Me.TaskID)
                     setCommand.Parameters.AddWithValue("ApplicationID", Me.ApplicationID)
@@ -498,9 +497,9 @@ Public Class rdScheduler
                 setConnection.Open()
                 setCommand = New VistaDBCommand(sSql, setConnection)
                 setCommand.CommandText = sSql
-                setCommand.Parameters.AddWithValue("ApplicationID", CObj(sApplicationID))
-                setCommand.Parameters.AddWithValue("TimeCreated", CObj(dtUpdate))
-                setCommand.Parameters.AddWithValue("TimeModified", CObj(dtUpdate))
+                setCommand.Parameters.AddWithValue("ApplicationID", sApplicationID)
+                setCommand.Parameters.AddWithValue("TimeCreated", dtUpdate)
+                setCommand.Parameters.AddWithValue("TimeModified", dtUpdate)
                 sNewTaskID = CStr(setCommand.ExecuteScalar)
                 setConnection.Close()
 
