@@ -44,7 +44,7 @@ Public Class rdTaskDispatcher
     ''' Chooses between the two scheduler key forms for non-Version10 hosts. A rejected key flips it
     ''' for all later tasks.
     ''' </summary>
-    Private bVllTimeZone As Boolean = True
+    Private bUseTimeZoneKey As Boolean = True
 
     ''' <summary>
     ''' Keyed by watcher thread name. objSimpleHtLock guards this and htRunningTaskThreads.
@@ -251,17 +251,16 @@ Public Class rdTaskDispatcher
                                             _cmd.CommandType = System.Data.CommandType.Text
                                             _cmd.ExecuteNonQuery()
                                         Else
-                                            Dim dtRunTime As Date = Nothing
                                             subWriteEvent("Task may have missed its last run time. TaskID: " & dr("TaskID"), EventLogEntryType.Warning, iLoggingLevel)
                                             Dim sSqlUpdate As String = "UPDATE Tasks SET TimeNextRun = @TimeNextRun, IsRunning = '0' WHERE TaskID = @TaskID "
                                             Dim cmd As New VistaDB.Provider.VistaDBCommand(sSqlUpdate, oVistaCon)
                                             cmd.CommandText = sSqlUpdate
                                             cmd.Parameters.AddWithValue("TaskID", dr("TaskID"))
-                                            Dim dt1 As Date = dtGetNextRunTime(dr("TaskID"))
-                                            If dt1 = dtRunTime Then
+                                            Dim dtNextRun As Date = dtGetNextRunTime(dr("TaskID"))
+                                            If dtNextRun = Date.MinValue Then
                                                 cmd.Parameters.AddWithValue("TimeNextRun", Nothing)
                                             Else
-                                                cmd.Parameters.AddWithValue("TimeNextRun", dt1)
+                                                cmd.Parameters.AddWithValue("TimeNextRun", dtNextRun)
                                             End If
                                             cmd.ExecuteNonQuery()
                                         End If
@@ -543,11 +542,11 @@ Public Class rdTaskDispatcher
         If mTaskTimeoutMinutes > 5 Then iTimeout = mTaskTimeoutMinutes
         ' This holds the time iTimeout minutes before now. With a 20 minute timeout at 10:30:00 it
         ' is 10:10:00.
-        Dim sThreeMinutesAgo As String = Now.AddMinutes(-iTimeout).ToString("yyyy-MM-dd HH:mm:ss")
+        Dim sTimeoutMinutesAgo As String = Now.AddMinutes(-iTimeout).ToString("yyyy-MM-dd HH:mm:ss")
         Try
             Select Case sConnectionType
                 Case "MySql"
-                    Dim sSql As String = "SELECT TaskID FROM Tasks WHERE TimeRunning < '" & sThreeMinutesAgo & "' AND IsRunning = '1' "
+                    Dim sSql As String = "SELECT TaskID FROM Tasks WHERE TimeRunning < '" & sTimeoutMinutesAgo & "' AND IsRunning = '1' "
                     If SafeOpen(oCon, "CheckForHungTasks") Then
                         _cmd = oCon.CreateCommand
                         _cmd.CommandText = sSql
@@ -557,7 +556,7 @@ Public Class rdTaskDispatcher
                         oCon.Close()
                     End If
                 Case "SqlServer"
-                    Dim sSql As String = "SELECT TaskID FROM Tasks WHERE TimeRunning < '" & sThreeMinutesAgo & "' AND IsRunning = '1' "
+                    Dim sSql As String = "SELECT TaskID FROM Tasks WHERE TimeRunning < '" & sTimeoutMinutesAgo & "' AND IsRunning = '1' "
                     If SafeOpen(oCon, "CheckForHungTasks") Then
                         _cmd = oCon.CreateCommand
                         _cmd.CommandText = sSql
@@ -568,7 +567,7 @@ Public Class rdTaskDispatcher
                     End If
                 Case "Oracle"
                     Dim sSql As String = "SELECT TaskID FROM Tasks WHERE TimeRunning < " & _
-                            "TO_DATE('" & sThreeMinutesAgo & "','YYYY-MM-DD HH24:MI:SS') AND IsRunning = '1' "
+                            "TO_DATE('" & sTimeoutMinutesAgo & "','YYYY-MM-DD HH24:MI:SS') AND IsRunning = '1' "
                     If SafeOpen(oCon, "CheckForHungTasks") Then
                         _cmd = oCon.CreateCommand
                         _cmd.CommandText = sSql
@@ -579,7 +578,7 @@ Public Class rdTaskDispatcher
                     End If
                 Case "Derby"
                     Dim sSql As String = "SELECT TaskID FROM Tasks WHERE TimeRunning < '" & _
-                            sThreeMinutesAgo & "' AND IsRunning = '1' "
+                            sTimeoutMinutesAgo & "' AND IsRunning = '1' "
                     Dim factory As System.Data.Common.DbProviderFactory = System.Data.Common.DbProviderFactories.GetFactory("System.Data.OleDb")
                     oCon = factory.CreateConnection
                     oCon.ConnectionString = rdSchedulerUtil.GetDbConnString()
@@ -805,7 +804,6 @@ Public Class rdTaskDispatcher
             cmd.Parameters.AddWithValue("TaskID", sTaskId)
             cmd.Parameters.AddWithValue("IsRunning", "1")
             cmd.Parameters.AddWithValue("TimeRunning", dtMaxRunTime)
-            cmd.CommandText = sSql
             iUpdatedCount = cmd.ExecuteNonQuery()
 
             oVistaCon.Close()
@@ -889,16 +887,16 @@ Public Class rdTaskDispatcher
         Try
             Dim oUtil As New rdSchedulerUtil
             Dim domProcess As XmlDocument = xmlProcessObject
-            Dim subRoot As XmlElement = domProcess.DocumentElement()
-            sTaskId = subRoot.GetAttribute("rdSchedulerTaskID")
-            sThreadName = subRoot.GetAttribute("rdSchedulerThreadKey")
+            Dim eleRoot As XmlElement = domProcess.DocumentElement()
+            sTaskId = eleRoot.GetAttribute("rdSchedulerTaskID")
+            sThreadName = eleRoot.GetAttribute("rdSchedulerThreadKey")
             subWriteEvent("Entering RunTaskInThread task=" & sTaskId & " key=" & sThreadName, EventLogEntryType.Information, iLoggingLevel)
 
             Dim oVersion10Nodes As System.Xml.XmlNodeList
             Dim sTestUrl As String
             Dim bIsVersion10product As Boolean = False
             Dim sPasskey As String = ""
-            Dim sApiUrl As String = subRoot.GetAttribute("URL")
+            Dim sApiUrl As String = eleRoot.GetAttribute("URL")
             Try
                 Dim domSettings As XmlDocument = rdSchedulerUtil.GetSettingsXmlDocument()
 
@@ -908,8 +906,8 @@ Public Class rdTaskDispatcher
 
                 oVersion10Nodes = domSettings.SelectNodes("/Setting/Version10Host")
 
-                For Each subHost As System.Xml.XmlElement In oVersion10Nodes
-                    sTestUrl = subHost.GetAttribute("URL")
+                For Each eleHost As System.Xml.XmlElement In oVersion10Nodes
+                    sTestUrl = eleHost.GetAttribute("URL")
                     ' Exact, case-sensitive string comparison against the task's URL attribute.
                     If sTestUrl = sApiUrl Then
                         bIsVersion10product = True
@@ -921,12 +919,12 @@ Public Class rdTaskDispatcher
             End Try
             Dim sKeyTimeZoneFragment As String = ""
             Dim sUrlTask As String = sApiUrl & "/rdProcess.aspx?rdCaller=rdScheduler"
-            sUrlTask &= "&rdProcess=" & HttpUtility.UrlEncode(subRoot.GetAttribute("ProcessFile"))
-            sUrlTask &= "&rdTaskID=" & subRoot.GetAttribute("TaskID")
+            sUrlTask &= "&rdProcess=" & HttpUtility.UrlEncode(eleRoot.GetAttribute("ProcessFile"))
+            sUrlTask &= "&rdTaskID=" & eleRoot.GetAttribute("TaskID")
 
             ' Version10 hosts get a key without a passkey. The other hosts get one of two key
-            ' forms chosen by bVllTimeZone, which is shared by all tasks of this dispatcher.
-            Dim bSentTimeZone As Boolean = bVllTimeZone
+            ' forms chosen by bUseTimeZoneKey, which is shared by all tasks of this dispatcher.
+            Dim bSentTimeZone As Boolean = bUseTimeZoneKey
             If bIsVersion10product Then
                 sUrlTask &= "&rdSchedulerKey=" & rdBD.sGetSchedulerKeyV10(1)
             Else
@@ -943,19 +941,19 @@ Public Class rdTaskDispatcher
                 End If
 
             End If
-            sUrlTask &= "&rdRunAs=" & subRoot.GetAttribute("rdRunAs")
-            Dim subLinkParams As XmlElement = subRoot.SelectSingleNode("LinkParams")
-            If Not IsNothing(subLinkParams) Then
-                For Each subParam As XmlAttribute In subLinkParams.Attributes
+            sUrlTask &= "&rdRunAs=" & eleRoot.GetAttribute("rdRunAs")
+            Dim eleLinkParams As XmlElement = eleRoot.SelectSingleNode("LinkParams")
+            If Not IsNothing(eleLinkParams) Then
+                For Each attParam As XmlAttribute In eleLinkParams.Attributes
                     ' Each LinkParams attribute becomes a query parameter with its name unchanged.
                     ' SessionParams attributes below get the prefix "rdSchSession-".
-                    sUrlTask &= "&" & subParam.Name & "=" & HttpUtility.UrlEncode(subParam.Value)
+                    sUrlTask &= "&" & attParam.Name & "=" & HttpUtility.UrlEncode(attParam.Value)
                 Next
             End If
-            Dim subSessionParams As XmlElement = subRoot.SelectSingleNode("SessionParams")
-            If Not IsNothing(subSessionParams) Then
-                For Each subParam As XmlAttribute In subSessionParams.Attributes
-                    sUrlTask &= "&rdSchSession-" & subParam.Name & "=" & HttpUtility.UrlEncode(subParam.Value)
+            Dim eleSessionParams As XmlElement = eleRoot.SelectSingleNode("SessionParams")
+            If Not IsNothing(eleSessionParams) Then
+                For Each attParam As XmlAttribute In eleSessionParams.Attributes
+                    sUrlTask &= "&rdSchSession-" & attParam.Name & "=" & HttpUtility.UrlEncode(attParam.Value)
                 Next
             End If
 
@@ -967,11 +965,11 @@ Public Class rdTaskDispatcher
             domTaskXmlLog.LoadXml("<ProcessTaskLog/>")
             domTaskXmlLog.DocumentElement.SetAttribute("StartTime", dtTaskStart)
             domTaskXmlLog.DocumentElement.SetAttribute("ProcessUrl", sUrlTask)
-            Dim subSource As XmlElement = domTaskXmlLog.CreateElement("Source")
+            Dim eleSource As XmlElement = domTaskXmlLog.CreateElement("Source")
             ' The whole process element goes into the log, including the scheduler attributes
             ' added in RunTask.
-            subSource.InnerXml = subRoot.OuterXml
-            domTaskXmlLog.DocumentElement.AppendChild(subSource)
+            eleSource.InnerXml = eleRoot.OuterXml
+            domTaskXmlLog.DocumentElement.AppendChild(eleSource)
             Dim sLogFileName As String = sMakeLogFilename("rdSchedulerTask-" & sTaskId)
             subWriteEvent("RunTaskInThread " & sTaskId & " logfilename=" & _
                 sLogFileName, EventLogEntryType.SuccessAudit, iLoggingLevel)
@@ -1017,12 +1015,12 @@ Public Class rdTaskDispatcher
                     ' the key form that this task did not send.
 
                     If bSentTimeZone Then
-                        bVllTimeZone = False
+                        bUseTimeZoneKey = False
                     Else
-                        bVllTimeZone = True
+                        bUseTimeZoneKey = True
                     End If
                     Dim sKeyTimeZoneFragment2 As String = ""
-                    If bVllTimeZone Then
+                    If bUseTimeZoneKey Then
                         sKeyTimeZoneFragment2 = "&rdSchedulerKey=" & _
                         rdBD.sGetSchedulerKey(1, sPasskey)
                     Else
@@ -1106,18 +1104,18 @@ Public Class rdTaskDispatcher
             '----------------------------------------
             Dim bWasSuccessful As Boolean = False
             Dim sTaskErrors As String = ""
-            Dim subResults As XmlElement = domTaskXmlLog.CreateElement("TaskResults")
+            Dim eleResults As XmlElement = domTaskXmlLog.CreateElement("TaskResults")
             ' Success means only that the response contains "rdScheduler=OK". Any other text,
             ' including an empty body, is stored as the error.
             If sResponse.IndexOf("rdScheduler=OK") <> -1 Then
-                subResults.SetAttribute("Response", "OK")
+                eleResults.SetAttribute("Response", "OK")
                 bWasSuccessful = True
             Else
-                subResults.SetAttribute("ErrorMsg", sResponse)
+                eleResults.SetAttribute("ErrorMsg", sResponse)
                 sTaskErrors = sResponse
             End If
-            subResults.SetAttribute("Version", GetProductVersion)
-            domTaskXmlLog.DocumentElement.AppendChild(subResults)
+            eleResults.SetAttribute("Version", GetProductVersion)
+            domTaskXmlLog.DocumentElement.AppendChild(eleResults)
             ' The log is saved again after the results and once more after Result and EndTime. A
             ' crash in between leaves the last complete stage on disk.
             domTaskXmlLog.Save(sLogFileName)
@@ -1144,8 +1142,8 @@ Public Class rdTaskDispatcher
             If Not IsNothing(dtNext) Then
                 sNext = dtNext.ToString("yyyy-MM-dd HH:mm:ss")
             End If
-            Dim sLogElement2 As String = "RunTaskInThread " & sTaskId & " sNextRunTime =" & sNext
-            subWriteEvent(sLogElement2, EventLogEntryType.Information, iLoggingLevel)
+            Dim sLogMessage As String = "RunTaskInThread " & sTaskId & " sNextRunTime =" & sNext
+            subWriteEvent(sLogMessage, EventLogEntryType.Information, iLoggingLevel)
             Dim sTimeValue As String = Nothing
             If String.IsNullOrEmpty(sNext) OrElse sNext = "0001-01-01 00:00:00" Then
 
@@ -1210,9 +1208,9 @@ Public Class rdTaskDispatcher
                     "WHERE TaskID = @TaskID "
 
 
-                    Dim oViewCon As New VistaDB.Provider.VistaDBConnection(rdSchedulerUtil.GetDbConnString())
-                    oViewCon.Open()
-                    Dim cmd As New VistaDB.Provider.VistaDBCommand(sSql, oViewCon)
+                    Dim oVistaCon As New VistaDB.Provider.VistaDBConnection(rdSchedulerUtil.GetDbConnString())
+                    oVistaCon.Open()
+                    Dim cmd As New VistaDB.Provider.VistaDBCommand(sSql, oVistaCon)
                     cmd.CommandText = sSql
                     cmd.Parameters.AddWithValue("TaskID", sTaskId)
                     ' VistaDB receives the Boolean itself, while the SQL branches write '1' or
@@ -1224,7 +1222,7 @@ Public Class rdTaskDispatcher
                     cmd.Parameters.AddWithValue("TimeRunning", Nothing)
                     cmd.Parameters.AddWithValue("IsRunning", "0")
                     cmd.ExecuteNonQuery()
-                    oViewCon.Close()
+                    oVistaCon.Close()
             End Select
 
             ' Removing the entry frees a concurrency slot in RunThisMinutesTasks and tells the
@@ -1336,8 +1334,8 @@ Public Class rdTaskDispatcher
     Private Sub WatchTaskInThread(ByVal xmlProcessObject)
 
         Dim domProcess As XmlDocument = xmlProcessObject
-        Dim subRoot As XmlElement = domProcess.DocumentElement()
-        Dim sTaskId As String = subRoot.GetAttribute("rdSchedulerTaskID")
+        Dim eleRoot As XmlElement = domProcess.DocumentElement()
+        Dim sTaskId As String = eleRoot.GetAttribute("rdSchedulerTaskID")
         Dim sWatcherThreadName As String = domProcess.DocumentElement.GetAttribute("rdSchedulerWatcherThreadKey")
         subWriteEvent("Watching TaskID:" & sTaskId & " watcherkey=" & sWatcherThreadName, EventLogEntryType.SuccessAudit, iLoggingLevel)
 
@@ -1428,7 +1426,7 @@ Public Class rdTaskDispatcher
         Dim oCon As IDbConnection = Nothing
         Dim sConnectionType As String = oUtil.CheckConnectionElement(oCon, _oDbProvider)
         ' Only the VistaDB branch uses this value.
-        Dim dtIsRunning As Date = Now.AddMinutes(1)
+        Dim dtTimeRunning As Date = Now.AddMinutes(1)
         ' This is worked out before the Try. dtGetNextRunTime catches its own errors and then
         ' returns Date.MinValue, which leads to TimeNextRun = NULL below.
         Dim sNextRun As String = dtGetNextRunTime(sTaskId).ToString("yyyy-MM-dd HH:mm:ss")
@@ -1478,7 +1476,7 @@ Public Class rdTaskDispatcher
                 cmd.CommandText = sSql
                 cmd.Parameters.AddWithValue("WasSuccessfulLastRun", "0")
                 cmd.Parameters.AddWithValue("TimeNextRun", sNextRun)
-                cmd.Parameters.AddWithValue("TimeRunning", dtIsRunning)
+                cmd.Parameters.AddWithValue("TimeRunning", dtTimeRunning)
                 cmd.Parameters.AddWithValue("IsRunning", "0")
                 cmd.Parameters.AddWithValue("TaskID", sTaskId)
                 cmd.ExecuteNonQuery()
@@ -1502,17 +1500,17 @@ Public Class rdTaskDispatcher
             ' so a live task stays about 4 minutes ahead of CheckForHungTasks. A call at 10:10
             ' sets 10:15, and with a 20 minute timeout the task cannot count as hung before 10:35.
             Dim sConnectionType As String = oUtil.CheckConnectionElement(oCon, _oDbProvider)
-            Dim dtIsRunning As Date = Now.AddMinutes(5)
+            Dim dtTimeRunning As Date = Now.AddMinutes(5)
 
             If sConnectionType = "MySql" OrElse sConnectionType = "SqlServer" OrElse _
                  sConnectionType = "Oracle" Then
                 Dim sSql As String
                 If sConnectionType = "Oracle" Then
                     sSql = "UPDATE Tasks SET TimeRunning = " & _
-                       "TO_DATE('" & dtIsRunning.ToString("yyyy-MM-dd HH:mm:ss") & "','YYYY-MM-DD HH24:MI:SS') " & _
+                       "TO_DATE('" & dtTimeRunning.ToString("yyyy-MM-dd HH:mm:ss") & "','YYYY-MM-DD HH24:MI:SS') " & _
                         "WHERE TaskID = " & sTaskId
                 Else
-                    sSql = "UPDATE Tasks SET TimeRunning = '" & dtIsRunning.ToString("yyyy-MM-dd HH:mm:ss") & "' " & _
+                    sSql = "UPDATE Tasks SET TimeRunning = '" & dtTimeRunning.ToString("yyyy-MM-dd HH:mm:ss") & "' " & _
                         "WHERE TaskID = " & sTaskId
                 End If
                 If SafeOpen(oCon, "KeepTaskAlive") Then
@@ -1531,7 +1529,7 @@ Public Class rdTaskDispatcher
                 Dim cmd1 As New VistaDB.Provider.VistaDBCommand(sSql1, oConVista)
                 cmd1.CommandText = sSql1
                 cmd1.Parameters.AddWithValue("TaskID", sTaskId)
-                cmd1.Parameters.AddWithValue("TimeRunning", dtIsRunning)
+                cmd1.Parameters.AddWithValue("TimeRunning", dtTimeRunning)
                 cmd1.ExecuteNonQuery()
                 oConVista.Close()
             End If
@@ -1582,8 +1580,7 @@ Public Class rdTaskDispatcher
                 If domSched.DocumentElement.GetAttribute("Type") <> "Once" Then
                     sTimeNextRun = rdSchedulerCalcRunTime.sCalculatetimeNextRun(domSched, Date.MinValue)
                 Else
-                    Dim dt2 As New Date(1, 1, 1, 0, 0, 0)
-                    sTimeNextRun = dt2
+                    sTimeNextRun = Date.MinValue
                 End If
 
                 Return CType(sTimeNextRun, Date)
@@ -1821,18 +1818,18 @@ Public Class rdTaskDispatcher
                 oConLoop.Close()
             Case "VistaDb"
                 bCheckColumnNames = False
-                Dim oViewCon As New VistaDB.Provider.VistaDBConnection(rdSchedulerUtil.GetDbConnString())
-                oViewCon.Open()
-                Dim cmd As New VistaDB.Provider.VistaDBCommand(sSql, oViewCon)
+                Dim oVistaCon As New VistaDB.Provider.VistaDBConnection(rdSchedulerUtil.GetDbConnString())
+                oVistaCon.Open()
+                Dim cmd As New VistaDB.Provider.VistaDBCommand(sSql, oVistaCon)
                 cmd.CommandText = sSql
                 Dim da As New VistaDB.Provider.VistaDBDataAdapter(cmd)
-                If oViewCon.State = ConnectionState.Open Then
+                If oVistaCon.State = ConnectionState.Open Then
                     da.Fill(dt)
 
                 Else
                     subWriteEvent("Connection is not available to run query " & sSql, EventLogEntryType.Warning, iLoggingLevel)
                 End If
-                oViewCon.Close()
+                oVistaCon.Close()
         End Select
 
         ' Only next-run-time lookups (two columns) that never passed the checks flag a reset.
